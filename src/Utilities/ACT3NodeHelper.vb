@@ -1,0 +1,68 @@
+Imports System.Xml
+Imports System.Security.Cryptography
+
+Imports SOLNEVAN.ContextManager.Services.BusinessLogic.Security.Encryption
+
+Namespace Utilities
+    Public Class ACT3NodeHelper
+
+
+        ''' <summary>
+        ''' Encrypts the node's current value, writes the ciphertext back into the file, and returns
+        ''' it. Calling this twice encrypts the ciphertext again, and a single DecryptNode then
+        ''' yields only the first ciphertext.
+        ''' </summary>
+        Public Function EncryptNode(ByVal xmlPath As String, xmlNode As String, MasterKey As String) As String
+
+            Dim outPut As String = String.Empty
+
+            Try
+
+                Dim N1 As String
+                Dim ChilkEncrypt As String
+
+                N1 = ACT3XMLManager.GetElementValue(xmlPath, xmlNode)
+                ChilkEncrypt = ACT3ChilkatEncryption.Encrypt(N1, MasterKey)
+
+                outPut = ChilkEncrypt
+
+                ACT3XMLManager.UpdateNodeValue(xmlPath, xmlNode, ChilkEncrypt)
+
+            Catch ex As Exception
+                Throw ex
+            End Try
+
+
+            Return outPut
+
+        End Function
+
+
+        ''' <summary>
+        ''' Returns the decrypted value and leaves the file unchanged.
+        ''' </summary>
+        Public Function DecryptNode(ByVal xmlPath As String, xmlNode As String, MasterKey As String) As String
+
+            Dim outPut As String = String.Empty
+
+            Try
+
+                Dim N1 As String
+                Dim ChilkEncrypt As String
+
+                N1 = ACT3XMLManager.GetElementValue(xmlPath, xmlNode)
+                ChilkEncrypt = ACT3ChilkatEncryption.Decrypt(N1, MasterKey)
+
+                outPut = ChilkEncrypt
+
+            Catch ex As Exception
+                Throw ex
+            End Try
+
+
+            Return outPut
+
+        End Function
+
+    End Class
+End Namespace
