@@ -155,7 +155,7 @@ Partial Public Class UpdaterManagerController
                 ' UpdateIsCurrentApplicationVersion either returns True or throws, so this
                 ' branch runs whenever no exception occurred.
                 If (UpdateIsCurrentApplicationVersion(applicationVersionEntity.ApplicationVersion)) Then
-                    UpdateCompanyApplicationVersion(applicationVersionEntity.ApplicationVersion.PK_ApplicationVersion)
+                    UpdateCompaniesApplicationVersion(applicationVersionEntity.ApplicationVersion.PK_ApplicationVersion)
                     result = New ApplicationVersionEntity With {.ApplicationVersion = applicationVersionEntity.ApplicationVersion}
 
                 End If

@@ -83,7 +83,7 @@ Namespace Controller
             Try
                 csUtil = New ConnectionStringUtil(MasterKey)
                 csUtil.ApplicationName = ApplicationName
-                cs = Utilities.ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
+                cs = ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
                 Me.ConnectionStringObject = cs
                 If backendFile.BackendServer = "SQL" OrElse
                     String.IsNullOrEmpty(backendFile.BackendServer) Then
@@ -129,7 +129,7 @@ Namespace Controller
                         connectionFile.BackendServer = BackendTypeEnum.SQL.ToString()
                     End If
 
-                    connectionFile.Connnection = Utilities.ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
+                    connectionFile.Connnection = ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
                 End If
             Catch ex As Exception
                 ' Errors are going to mean it isn't formatted appropriately
@@ -153,7 +153,7 @@ Namespace Controller
                         connectionFile.BackendServer = BackendTypeEnum.SQL.ToString()
                     End If
 
-                    connectionFile.Connnection = Utilities.ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
+                    connectionFile.Connnection = ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
                 End If
             Catch ex As Exception
                 ' Errors are going to mean it isn't formatted appropriately
@@ -252,7 +252,7 @@ Namespace Controller
 
             Try
                 csUtil.ApplicationName = ApplicationName
-                cs = Utilities.ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(raw)
+                cs = ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(raw)
                 csValue = csUtil.GetConnectionStringFromEntity(cs, DataBaseProviderEnum.SQLServer)
             Catch ex As Exception
                 Throw ex
@@ -1008,7 +1008,7 @@ Namespace Controller
 
                 csUtil = New ConnectionStringUtil(MasterKey)
                 csUtil.ApplicationName = ApplicationName
-                cs = Utilities.ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
+                cs = ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
 
 
                 If cs IsNot Nothing Then
@@ -1149,7 +1149,7 @@ Namespace Controller
 
             Try
 
-                Dim util As New Utilities.ConnectionStringUtil(Me.MasterKey)
+                Dim util As New ConnectionStringUtil(Me.MasterKey)
                 util.ApplicationName = ApplicationName
                 outContext = GetCache(BillingCode)
                 If outContext Is Nothing Then

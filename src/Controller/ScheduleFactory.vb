@@ -1,5 +1,4 @@
 Imports SOLNEVAN.ContextManager.Services.BusinessEntities.AutomatedTasks
-Imports SOLNEVAN.Framework.Common
 
 Namespace Controller
 ''' <summary>
@@ -20,7 +19,7 @@ Public Class ScheduleFactory
         Dim lType As System.Type = lAssembly.GetType(pAssemblyName & "." & pClassName)
         ' The CType throws InvalidCastException if the XML describes a type that does not derive
         ' from ScheduleBase.
-        lReturn = CType(SOLNEVAN.Framework.Common.CustomSerializer.DeserializeDataContract(pScheduleDefinitionXml, lType), BusinessEntities.AutomatedTasks.ScheduleBase)
+        lReturn = CType(ACT3Serializer.DeserializeDataContract(pScheduleDefinitionXml, lType), BusinessEntities.AutomatedTasks.ScheduleBase)
         Return lReturn
 
     End Function
@@ -35,13 +34,13 @@ Public Class ScheduleFactory
                 Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Daily) ' Daily
                     ' Passing String.Empty makes each Create...Instance return its hard-coded
                     ' default, which is then serialized.
-                    lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleDaily)(CreateScheduleDailyInstance(String.Empty))
+                    lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleDaily)(CreateScheduleDailyInstance(String.Empty))
                 Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Weekly) ' Weekly
-                    lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleWeekly)(CreateScheduleWeeklyInstance(String.Empty))
+                    lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleWeekly)(CreateScheduleWeeklyInstance(String.Empty))
                 Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Monthly) ' Monthly
-                    lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleMonthly)(CreateScheduleMonthlyInstance(String.Empty))
+                    lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleMonthly)(CreateScheduleMonthlyInstance(String.Empty))
                 Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Interval) ' Interval
-                    lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleInterval)(CreateScheduleIntervalInstance(String.Empty))
+                    lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleInterval)(CreateScheduleIntervalInstance(String.Empty))
             End Select
         Catch ex As Exception
             Throw ex
@@ -57,13 +56,13 @@ Public Class ScheduleFactory
             ' the object's actual type fails with InvalidCastException.
             Select Case pScheduleTypeID
                 Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Daily) ' Daily
-                    lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleDaily)(nScheduleBase)
+                    lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleDaily)(nScheduleBase)
                 Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Weekly) ' Weekly
-                    lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleWeekly)(nScheduleBase)
+                    lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleWeekly)(nScheduleBase)
                 Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Monthly) ' Monthly
-                    lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleMonthly)(nScheduleBase)
+                    lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleMonthly)(nScheduleBase)
                 Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Interval) ' Interval
-                    lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleInterval)(nScheduleBase)
+                    lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleInterval)(nScheduleBase)
             End Select
         Catch ex As Exception
             Throw ex
@@ -78,7 +77,7 @@ Public Class ScheduleFactory
     Public Shared Function CreateSerializedScheduleInstance(ByVal nSchedule As BusinessEntities.AutomatedTasks.ScheduleDaily) As String
         Dim lReturn As String = String.Empty
         Try
-            lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleDaily)(nSchedule)
+            lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleDaily)(nSchedule)
         Catch ex As Exception
             Throw ex
         End Try
@@ -88,7 +87,7 @@ Public Class ScheduleFactory
     Public Shared Function CreateSerializedScheduleInstance(ByVal nSchedule As BusinessEntities.AutomatedTasks.ScheduleWeekly) As String
         Dim lReturn As String = String.Empty
         Try
-            lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleWeekly)(nSchedule)
+            lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleWeekly)(nSchedule)
         Catch ex As Exception
             Throw ex
         End Try
@@ -98,7 +97,7 @@ Public Class ScheduleFactory
     Public Shared Function CreateSerializedScheduleInstance(ByVal nSchedule As BusinessEntities.AutomatedTasks.ScheduleMonthly) As String
         Dim lReturn As String = String.Empty
         Try
-            lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleMonthly)(nSchedule)
+            lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleMonthly)(nSchedule)
         Catch ex As Exception
             Throw ex
         End Try
@@ -108,7 +107,7 @@ Public Class ScheduleFactory
     Public Shared Function CreateSerializedScheduleInstance(ByVal nSchedule As BusinessEntities.AutomatedTasks.ScheduleInterval) As String
         Dim lReturn As String = String.Empty
         Try
-            lReturn = Framework.Common.CustomSerializer.SerializeDataContract(Of BusinessEntities.AutomatedTasks.ScheduleInterval)(nSchedule)
+            lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleInterval)(nSchedule)
         Catch ex As Exception
             Throw ex
         End Try
@@ -132,7 +131,7 @@ Public Class ScheduleFactory
         Try
             ' Empty or Nothing XML skips deserializing, and the default built above is used.
             If Not String.IsNullOrEmpty(pScheduleDefinitionXml) Then
-                lReturn = CType(SOLNEVAN.Framework.Common.CustomSerializer.DeserializeDataContract(pScheduleDefinitionXml, GetType(BusinessEntities.AutomatedTasks.ScheduleDaily)), BusinessEntities.AutomatedTasks.ScheduleDaily)
+                lReturn = CType(ACT3Serializer.DeserializeDataContract(pScheduleDefinitionXml, GetType(BusinessEntities.AutomatedTasks.ScheduleDaily)), BusinessEntities.AutomatedTasks.ScheduleDaily)
             End If
         Catch
         End Try
@@ -154,7 +153,7 @@ Public Class ScheduleFactory
 
         Try
             If Not String.IsNullOrEmpty(pScheduleDefinitionXml) Then
-                lReturn = CType(SOLNEVAN.Framework.Common.CustomSerializer.DeserializeDataContract(pScheduleDefinitionXml, GetType(BusinessEntities.AutomatedTasks.ScheduleWeekly)), BusinessEntities.AutomatedTasks.ScheduleWeekly)
+                lReturn = CType(ACT3Serializer.DeserializeDataContract(pScheduleDefinitionXml, GetType(BusinessEntities.AutomatedTasks.ScheduleWeekly)), BusinessEntities.AutomatedTasks.ScheduleWeekly)
             End If
         Catch
         End Try
@@ -177,7 +176,7 @@ Public Class ScheduleFactory
         End With
         Try
             If Not String.IsNullOrEmpty(pScheduleDefinitionXml) Then
-                lReturn = CType(SOLNEVAN.Framework.Common.CustomSerializer.DeserializeDataContract(pScheduleDefinitionXml, GetType(BusinessEntities.AutomatedTasks.ScheduleMonthly)), BusinessEntities.AutomatedTasks.ScheduleMonthly)
+                lReturn = CType(ACT3Serializer.DeserializeDataContract(pScheduleDefinitionXml, GetType(BusinessEntities.AutomatedTasks.ScheduleMonthly)), BusinessEntities.AutomatedTasks.ScheduleMonthly)
             End If
         Catch
         End Try
@@ -200,7 +199,7 @@ Public Class ScheduleFactory
 
         Try
             If Not String.IsNullOrEmpty(pScheduleDefinitionXml) Then
-                lReturn = CType(SOLNEVAN.Framework.Common.CustomSerializer.DeserializeDataContract(pScheduleDefinitionXml, GetType(BusinessEntities.AutomatedTasks.ScheduleInterval)), BusinessEntities.AutomatedTasks.ScheduleInterval)
+                lReturn = CType(ACT3Serializer.DeserializeDataContract(pScheduleDefinitionXml, GetType(BusinessEntities.AutomatedTasks.ScheduleInterval)), BusinessEntities.AutomatedTasks.ScheduleInterval)
             End If
         Catch
         End Try

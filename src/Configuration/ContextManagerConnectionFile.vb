@@ -1,0 +1,14 @@
+Namespace Configuration
+
+    ''' <summary>
+    ''' A backend file read back: the backend server and its decrypted connection details.
+    ''' </summary>
+    Public Class ContextManagerConnectionFile
+
+        Public Property BackendServer As String
+
+        Public Property Connnection As BusinessEntities.ConnectionString
+
+    End Class
+
+End Namespace
