@@ -294,7 +294,7 @@ Partial Public Class UpdaterManagerController
         Dim result As List(Of ApplicationVersionDto) = Nothing
         Try
             Using Rep As New ApplicationVersionRepository(ConnectionContext.ContextManagerConnection)
-                result = Rep.Find(Function(f) f.PK_ApplicationVersion = idApplication)
+                result = Rep.Find(Function(f) f.FK_Application = idApplication)
             End Using
         Catch ex As Exception
             Throw ex

@@ -582,15 +582,17 @@ Namespace Controller
 
                             'Update
                             Dim mApplicationVersionReleaseNote = mContextManagerRepository.FindSingle(Function(x) x.PK_ApplicationVersionReleaseNote = ApplicationVersionReleaseNote.PK_ApplicationVersionReleaseNote)
-                            mApplicationVersionReleaseNote.LastModifiedDate = DateTime.Now
-                            mContextManagerRepository.Update(mApplicationVersionReleaseNote)
+                            ApplicationVersionReleaseNote.CreatedDate = mApplicationVersionReleaseNote.CreatedDate
+                            ApplicationVersionReleaseNote.LastModifiedDate = DateTime.Now
+                            Response = ApplicationVersionReleaseNoteRepository.GetDto(mContextManagerRepository.Update(ApplicationVersionReleaseNote))
                             mContextManagerRepository.SaveChanges()
                         Else
                             'Create
                             ApplicationVersionReleaseNote.CreatedDate = DateTime.Now
                             ApplicationVersionReleaseNote.LastModifiedDate = DateTime.Now
-                            mContextManagerRepository.Create(ApplicationVersionReleaseNote)
+                            Dim created = mContextManagerRepository.Create(ApplicationVersionReleaseNote)
                             mContextManagerRepository.SaveChanges()
+                            Response = ApplicationVersionReleaseNoteRepository.GetDto(created)
                         End If
                     End Using
 
