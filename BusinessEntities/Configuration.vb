@@ -22,6 +22,10 @@ Public Class ServiceConfigurationEntity
     Public Property ReceiveTimeOut As TimeSpan
     Public Property SendTimeOut As TimeSpan
     Public Property InactivitySessionTimeOut As TimeSpan
+    ''' <summary>
+    ''' The value of BusinessLogic's Configuration.Service.BindingType (Http 0, Https 1, SSLOnly 2, Tcp 3).
+    ''' </summary>
+    Public Property BindingType As Integer
 End Class
 
 ''' <summary>
