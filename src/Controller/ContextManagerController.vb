@@ -53,7 +53,7 @@ Namespace Controller
                 MasterKey = MasteKey
                 Dim path As String = System.IO.Path.Combine(xmlpath, DefaultConfigurationFile)
                 FileReader = New ACT3XMLConfigurationFile()
-                _ConnectionString = GetContextManagerCs(FileReader.ReadFile(path, DefaultNode, MasterKey))
+                _ConnectionString = GetContextManagerCs(FileReader.ReadBackendFile(path, MasterKey))
             Catch ex As Exception
                 Throw ex
             End Try

@@ -12,8 +12,7 @@ Namespace Utilities
 
             If File.Exists(certpath) Then
                 Try
-                    Dim cert = New X509Certificate2
-                    cert.Import(certpath)
+                    Dim cert = New X509Certificate2(certpath)
                     ' X509ContentType.Cert exports only the public certificate, never a private
                     ' key.
                     Return Convert.ToBase64String(cert.Export(X509ContentType.Cert))

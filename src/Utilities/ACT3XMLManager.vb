@@ -72,7 +72,7 @@ Public Class ACT3XMLManager
             doc.Add(contManVal)
 
             Dim sb As New StringBuilder()
-            Using ms As New MemoryStream(), writer As New StreamWriter(ms, Encoding.UTF8)
+            Using ms As New MemoryStream(), writer As New StreamWriter(ms, New UTF8Encoding(False))
                 doc.Save(writer)
                 ms.Position = 0
                 CreateXMLBackendFileContent = Encoding.UTF8.GetString(ms.ToArray())

@@ -39,11 +39,19 @@ Namespace Chilkat
             End Using
         End Function
 
+        ''' <summary>
+        ''' As Chilkat does, a failure (no text, text that is not Base64, a wrong key) gives Nothing
+        ''' rather than an exception.
+        ''' </summary>
         Public Function DecryptStringENC(encoded As String) As String
-            Using aes = CreateAes(), decryptor = aes.CreateDecryptor()
-                Dim cipher = Convert.FromBase64String(encoded)
-                Return Encoding.UTF8.GetString(decryptor.TransformFinalBlock(cipher, 0, cipher.Length))
-            End Using
+            Try
+                Using aes = CreateAes(), decryptor = aes.CreateDecryptor()
+                    Dim cipher = Convert.FromBase64String(encoded)
+                    Return Encoding.UTF8.GetString(decryptor.TransformFinalBlock(cipher, 0, cipher.Length))
+                End Using
+            Catch ex As Exception
+                Return Nothing
+            End Try
         End Function
 
         Private Function CreateAes() As Aes
