@@ -1,7 +1,3 @@
-Imports System.IO
-Imports Npgsql
-Imports MySqlConnector
-
 ' The tests share the Shared ContextManagerConnectionContext, so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 

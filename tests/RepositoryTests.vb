@@ -1,5 +1,3 @@
-Imports SOLNEVAN.ContextManager.Services.Repositories
-
 ''' <summary>
 ''' The rules of the repositories' shared base, the task catalog (J12) and applications (J17).
 ''' </summary>

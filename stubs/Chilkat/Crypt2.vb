@@ -2,8 +2,6 @@
 ' ACT3ChilkatEncryption calls, doing AES with System.Security.Cryptography. UnlockComponent is
 ' Chilkat's licence check and stays in force: it refuses every code, so nothing is encrypted or
 ' decrypted until a test opens the stand-in through OpenedByTest.
-Imports System.Security.Cryptography
-Imports System.Text
 
 Namespace Chilkat
     Public Class Crypt2
