@@ -67,7 +67,7 @@ Public Class Repository(Of TEntity As {Class, New}, TDto As {Class, New})
     ''' </summary>
     Protected Friend Overridable Function Load() As List(Of TEntity)
         Using connection = OpenConnection()
-            Return connection.Query(Of TEntity)("SELECT * FROM " & TableName).ToList()
+            Return connection.Query(Of TEntity)("SELECT * FROM " & TableName & " ORDER BY " & KeyProperty.Name).ToList()
         End Using
     End Function
 

@@ -45,10 +45,12 @@ Public Class CompanyTests
         Dim company = AddCompany("Data")
         Dim server = Controller.AddDataServer(New DataServerDto With {.FK_Company = company.PK_Company, .ConnectionInfo = "c1", .FK_DataBaseProvider = 2, .Active = True})
         Assert.Equal("c1", Controller.GetDataServer(server.PK_DataServer).ConnectionInfo)
-        Assert.Contains(Controller.GetAllDataServers(), Function(s) s.PK_DataServer = server.PK_DataServer)
+        Dim second = Controller.AddDataServer(New DataServerDto With {.FK_Company = company.PK_Company, .ConnectionInfo = "s", .FK_DataBaseProvider = 2, .Active = True})
         server.ConnectionInfo = "c2"
         Controller.UpdateDataServer(server)
         Assert.Equal("c2", Controller.GetDefaultDataServer(company).ConnectionInfo)
+        Dim ids = Controller.GetAllDataServers().Where(Function(s) s.FK_Company = company.PK_Company).Select(Function(s) s.PK_DataServer)
+        Assert.Equal({server.PK_DataServer, second.PK_DataServer}, ids)
         Assert.Equal(server.PK_DataServer, Controller.GetDataServerByCompany(company).PK_DataServer)
         Assert.Equal(server.PK_DataServer, Controller.GetDataServerByBillingCode("B-Data").PK_DataServer)
         Controller.DeactivateDataServer(server.PK_DataServer)
