@@ -29,6 +29,9 @@ Public Class ServiceProcessHelper
 
         Catch ex As Exception
             serviceName = Nothing
+        Finally
+            If collection IsNot Nothing Then collection.Dispose()
+            If query IsNot Nothing Then query.Dispose()
         End Try
 
         Return serviceName

@@ -27,6 +27,7 @@ Public Class UtilityTests
         Dim cipher = New ACT3NodeHelper().EncryptNode(file, "ConnectionString", Key)
         Assert.Equal(cipher, ACT3XMLManager.GetElementValue(file, "ConnectionString"))
         Assert.Equal("secret", New ACT3NodeHelper().DecryptNode(file, "ConnectionString", Key))
+        Assert.Equal("", New ACT3NodeHelper().EncryptNode(file, "Missing", Key))
     End Sub
 
     <Fact>
@@ -38,6 +39,9 @@ Public Class UtilityTests
         ACT3XMLManager.UpdateNodeValue(file, "Node", "c")
         Assert.Equal("c", ACT3XMLManager.GetElementValue(file, "Node"))
         Assert.False(ACT3XMLManager.AddValueInNode(file & ".none", "Node", "d"))
+        Assert.False(ACT3XMLManager.AddValueInNode(file, "Missing", "d"))
+        Assert.Null(ACT3XMLManager.UpdateNodeValue(file, "Missing", "d"))
+        Assert.Equal("c", ACT3XMLManager.GetElementValue(file, "Node"))
     End Sub
 
     <Fact>

@@ -388,6 +388,7 @@ Namespace Controller
                     End If
                 End Using
             Catch ex As Exception
+                Throw ex
             End Try
 
             Return oTaskCatalogID

@@ -61,6 +61,7 @@ Namespace Controller
         Public Sub New(ConnectionString As String, MasterKey As String, Company As CompanyDto)
             Me._ConnectionString = ConnectionString
             Me.MasterKey = MasterKey
+            FileReader = New ACT3XMLConfigurationFile
         End Sub
 
         Public Sub New(ByVal contextManagerConfig As ContextManagerConfig)
@@ -195,7 +196,7 @@ Namespace Controller
 
             Try
                 pFullPath = System.IO.Path.Combine(pFileDirPath, pFileName)
-                If Not System.IO.File.Exists(pFullPath) Then
+                If System.IO.File.Exists(pFullPath) Then
 
                     Try
                         System.IO.File.Delete(pFullPath)
@@ -235,6 +236,7 @@ Namespace Controller
                 strEncryptedValue = Security.Encryption.ACT3ChilkatEncryption.Encrypt(ACT3Serializer.SerializeObject(Of BusinessEntities.ConnectionString)(nConnectionStringObj), nMasterKey)
 
             Catch ex As Exception
+                Throw ex
             End Try
 
             If Not String.IsNullOrWhiteSpace(strEncryptedValue) Then

@@ -9,8 +9,8 @@ Namespace Utilities
 
         ''' <summary>
         ''' Encrypts the node's current value, writes the ciphertext back into the file, and returns
-        ''' it. Calling this twice encrypts the ciphertext again, and a single DecryptNode then
-        ''' yields only the first ciphertext.
+        ''' it, or "" when the file has no such node. Calling this twice encrypts the ciphertext
+        ''' again, and a single DecryptNode then yields only the first ciphertext.
         ''' </summary>
         Public Function EncryptNode(ByVal xmlPath As String, xmlNode As String, MasterKey As String) As String
 
@@ -26,7 +26,7 @@ Namespace Utilities
 
                 outPut = ChilkEncrypt
 
-                ACT3XMLManager.UpdateNodeValue(xmlPath, xmlNode, ChilkEncrypt)
+                If ACT3XMLManager.UpdateNodeValue(xmlPath, xmlNode, ChilkEncrypt) Is Nothing Then outPut = String.Empty
 
             Catch ex As Exception
                 Throw ex

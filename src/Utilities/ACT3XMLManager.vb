@@ -98,6 +98,7 @@ Public Class ACT3XMLManager
 
                 Dim xmlelement As XElement = xmlnode.Select(Function(e) e).SingleOrDefault()
 
+                If xmlelement Is Nothing Then Return False
                 xmlelement.Add(child)
 
                 xmldoc.Save(xmlpath)
@@ -150,6 +151,7 @@ Public Class ACT3XMLManager
 
             Dim xmlNode As XElement = xmlNodes.Select(Function(el) el).SingleOrDefault()
 
+            If xmlNode Is Nothing Then Return Nothing
             xmlNode.Value = newValue
 
             xmlDoc.Save(contextmanagerxmlPath)
