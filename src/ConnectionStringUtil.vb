@@ -187,93 +187,93 @@ Public Class ConnectionStringUtil
 
     End Function
 
-    Private Function ConvertToConnectionString(connsting As ConnectionString, dbProvider As BusinessEntities.DataBaseProviderEnum) As String
+    Private Function ConvertToConnectionString(connString As ConnectionString, dbProvider As BusinessEntities.DataBaseProviderEnum) As String
 
         ' Datawarehouse and any unlisted provider get the SQL Server format.
         Select Case dbProvider
             Case BusinessEntities.DataBaseProviderEnum.SqlServer, BusinessEntities.DataBaseProviderEnum.Datawarehouse
-                Return ConvertToSqlConnectionString(connsting)
+                Return ConvertToSqlConnectionString(connString)
             Case BusinessEntities.DataBaseProviderEnum.PostgreSql
-                Return ConvertToPostgreSqlConnectionString(connsting)
+                Return ConvertToPostgreSqlConnectionString(connString)
             Case BusinessEntities.DataBaseProviderEnum.MySql
-                Return ConvertToMySqlConnectionString(connsting)
+                Return ConvertToMySqlConnectionString(connString)
             Case Else
-                Return ConvertToSqlConnectionString(connsting)
+                Return ConvertToSqlConnectionString(connString)
         End Select
     End Function
 
-    Private Function ConvertToSqlConnectionString(connsting As ConnectionString) As String
+    Private Function ConvertToSqlConnectionString(connString As ConnectionString) As String
 
         ' SQL Server needs ConnectionTimeOut but no port. IntegratedSecurity, Encrypt and
         ' TrustServerCertificate are not checked and are written in their string form.
-        If Not connsting Is Nothing AndAlso
-            Not String.IsNullOrEmpty(connsting.Host) AndAlso
-            Not String.IsNullOrEmpty(connsting.DataBase) AndAlso
-            Not String.IsNullOrEmpty(connsting.UserName) AndAlso
-            Not String.IsNullOrEmpty(connsting.Password) AndAlso
-            Not String.IsNullOrEmpty(connsting.ConnectionTimeOut) Then
+        If Not connString Is Nothing AndAlso
+            Not String.IsNullOrEmpty(connString.Host) AndAlso
+            Not String.IsNullOrEmpty(connString.DataBase) AndAlso
+            Not String.IsNullOrEmpty(connString.UserName) AndAlso
+            Not String.IsNullOrEmpty(connString.Password) AndAlso
+            Not String.IsNullOrEmpty(connString.ConnectionTimeOut) Then
 
 
             Return String.Format(
                 SQL_CONN_FORMAT,
-                connsting.Host,
-                connsting.DataBase,
-                connsting.UserName,
-                connsting.Password,
-                connsting.ConnectionTimeOut,
-                connsting.IntegratedSecurity,
-                connsting.Encrypt,
-                connsting.TrustServerCertificate,
+                connString.Host,
+                connString.DataBase,
+                connString.UserName,
+                connString.Password,
+                connString.ConnectionTimeOut,
+                connString.IntegratedSecurity,
+                connString.Encrypt,
+                connString.TrustServerCertificate,
                 Me.ApplicationName)
         Else
             Return String.Empty
         End If
     End Function
 
-    Private Function ConvertToPostgreSqlConnectionString(connsting As ConnectionString) As String
+    Private Function ConvertToPostgreSqlConnectionString(connString As ConnectionString) As String
 
         ' Port is needed here instead of ConnectionTimeOut. Example: user "u", password "p",
         ' host "db1", port "5432", database "app" gives "user
         ' id=u;password=p;host=db1;port=5432;database=app".
-        If Not connsting Is Nothing AndAlso
-            Not String.IsNullOrEmpty(connsting.Host) AndAlso
-            Not String.IsNullOrEmpty(connsting.DataBase) AndAlso
-            Not String.IsNullOrEmpty(connsting.UserName) AndAlso
-            Not String.IsNullOrEmpty(connsting.Password) AndAlso
-            Not String.IsNullOrEmpty(connsting.Port) Then
+        If Not connString Is Nothing AndAlso
+            Not String.IsNullOrEmpty(connString.Host) AndAlso
+            Not String.IsNullOrEmpty(connString.DataBase) AndAlso
+            Not String.IsNullOrEmpty(connString.UserName) AndAlso
+            Not String.IsNullOrEmpty(connString.Password) AndAlso
+            Not String.IsNullOrEmpty(connString.Port) Then
 
 
             Return String.Format(
                 POSTGRESQL_CONN_FORMAT,
-                connsting.UserName,
-                connsting.Password,
-                connsting.Host,
-                connsting.Port,
-                connsting.DataBase)
+                connString.UserName,
+                connString.Password,
+                connString.Host,
+                connString.Port,
+                connString.DataBase)
         Else
             Return String.Empty
         End If
 
     End Function
 
-    Private Function ConvertToMySqlConnectionString(connsting As ConnectionString) As String
+    Private Function ConvertToMySqlConnectionString(connString As ConnectionString) As String
 
         ' Same required fields as PostgreSQL, and any missing one gives String.Empty.
-        If Not connsting Is Nothing AndAlso
-            Not String.IsNullOrEmpty(connsting.Host) AndAlso
-            Not String.IsNullOrEmpty(connsting.DataBase) AndAlso
-            Not String.IsNullOrEmpty(connsting.UserName) AndAlso
-            Not String.IsNullOrEmpty(connsting.Password) AndAlso
-            Not String.IsNullOrEmpty(connsting.Port) Then
+        If Not connString Is Nothing AndAlso
+            Not String.IsNullOrEmpty(connString.Host) AndAlso
+            Not String.IsNullOrEmpty(connString.DataBase) AndAlso
+            Not String.IsNullOrEmpty(connString.UserName) AndAlso
+            Not String.IsNullOrEmpty(connString.Password) AndAlso
+            Not String.IsNullOrEmpty(connString.Port) Then
 
 
             Return String.Format(
                 MYSQL_CONN_FORMAT,
-                connsting.UserName,
-                connsting.Password,
-                connsting.Host,
-                connsting.Port,
-                connsting.DataBase)
+                connString.UserName,
+                connString.Password,
+                connString.Host,
+                connString.Port,
+                connString.DataBase)
         Else
             Return String.Empty
         End If

@@ -10,17 +10,17 @@ Public Class DataHasher
     ''' pages.
     ''' </summary>
     Public Shared Function GetMD5Hash(ByVal inputstring As String) As String
-        Dim hasString As String = String.Empty
+        Dim hashString As String = String.Empty
         Try
             'Using - pour encapsuler l'appel et disposer automatiquement l'objet , si implémente IDisposable.
             Using md5 As New MD5CryptoServiceProvider
-                hasString = BitConverter.ToString(md5.ComputeHash(Encoding.Default.GetBytes(inputstring)))
+                hashString = BitConverter.ToString(md5.ComputeHash(Encoding.Default.GetBytes(inputstring)))
             End Using
-            hasString.Replace("-", String.Empty)
+            hashString.Replace("-", String.Empty)
         Catch ex As Exception
             Throw New Exception(inputstring)
         End Try
-        Return hasString.Replace("-", String.Empty)
+        Return hashString.Replace("-", String.Empty)
     End Function
 
     ''' <summary>

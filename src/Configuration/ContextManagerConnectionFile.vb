@@ -7,7 +7,7 @@ Namespace Configuration
 
         Public Property BackendServer As String
 
-        Public Property Connnection As BusinessEntities.ConnectionString
+        Public Property Connection As BusinessEntities.ConnectionString
 
     End Class
 

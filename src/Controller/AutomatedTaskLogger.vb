@@ -45,7 +45,7 @@ Namespace Controller
             Dim pk_taskLog As Int64 = 0
 
             Try
-                'Busca idCompanyla Company la para Tarea Automatica para esta compañia
+                'Busca la Compañia de la Tarea Automatica
                 Dim objTaskPerCompany As AutomatedTaskPerCompanyDto
                 ' All repositories share ContextManagerConnection, and each is disposed before the
                 ' next lookup starts.

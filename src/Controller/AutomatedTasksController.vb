@@ -298,8 +298,8 @@ Namespace Controller
             Dim oTaskCatalogID As Long = 0
 
             Try
-                Using ot As New AutomatedTaskCatalogRepository(ConnectionContext.ContextManagerConnection)
-                    oTaskCatalogDto = ot.FindSingle(Function(x As AutomatedTaskCatalog) x.PK_AutomatedTaskCatalog = TaskType)
+                Using oRepository As New AutomatedTaskCatalogRepository(ConnectionContext.ContextManagerConnection)
+                    oTaskCatalogDto = oRepository.FindSingle(Function(x As AutomatedTaskCatalog) x.PK_AutomatedTaskCatalog = TaskType)
 
                     If oTaskCatalogDto Is Nothing Then
                         oTaskCatalogDto = New AutomatedTaskCatalogDto()
@@ -379,8 +379,8 @@ Namespace Controller
                         ' in this class.
                         oTaskCatalogDto.CreatedDate = Date.Now
                         oTaskCatalogDto.Active = True
-                        oTaskCatalogEnt = ot.Create(oTaskCatalogDto)
-                        ot.SaveChanges()
+                        oTaskCatalogEnt = oRepository.Create(oTaskCatalogDto)
+                        oRepository.SaveChanges()
                         ' The key is read back from the saved entity rather than from the DTO.
                         oTaskCatalogID = oTaskCatalogEnt.PK_AutomatedTaskCatalog
                     Else

@@ -47,10 +47,10 @@ Namespace Controller
             End Try
         End Sub
 
-        Public Sub New(ByVal xmlpath As String, ByVal configfilename As String, ByVal MasteKey As String)
+        Public Sub New(ByVal xmlpath As String, ByVal configfilename As String, ByVal masterKey As String)
             Try
                 DefaultConfigurationFile = configfilename
-                MasterKey = MasteKey
+                Me.MasterKey = masterKey
                 Dim path As String = System.IO.Path.Combine(xmlpath, DefaultConfigurationFile)
                 FileReader = New ACT3XMLConfigurationFile()
                 _ConnectionString = GetContextManagerCs(FileReader.ReadBackendFile(path, MasterKey))
@@ -130,7 +130,7 @@ Namespace Controller
                         connectionFile.BackendServer = BackendTypeEnum.SQL.ToString()
                     End If
 
-                    connectionFile.Connnection = ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
+                    connectionFile.Connection = ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
                 End If
             Catch ex As Exception
                 ' Errors are going to mean it isn't formatted appropriately
@@ -154,7 +154,7 @@ Namespace Controller
                         connectionFile.BackendServer = BackendTypeEnum.SQL.ToString()
                     End If
 
-                    connectionFile.Connnection = ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
+                    connectionFile.Connection = ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
                 End If
             Catch ex As Exception
                 ' Errors are going to mean it isn't formatted appropriately
@@ -165,17 +165,17 @@ Namespace Controller
         End Function
         Public Shared Sub SaveConfigurationFile(pConnString As BusinessEntities.ConnectionString, pBackendType As DataAccess.BackendTypeEnum, pFileName As String, pMasterKey As String)
             Dim pFilePath As String = String.Empty
-            Dim pNodeName As String = String.Empty
+            Dim pFileDirPath As String = String.Empty
 
             Try
 
                 If Web.Hosting.HostingEnvironment.ApplicationPhysicalPath Is Nothing Then
-                    pNodeName = Environment.CurrentDirectory
+                    pFileDirPath = Environment.CurrentDirectory
                 Else
-                    pNodeName = IO.Path.Combine(Web.Hosting.HostingEnvironment.ApplicationPhysicalPath, "App_Data")
+                    pFileDirPath = IO.Path.Combine(Web.Hosting.HostingEnvironment.ApplicationPhysicalPath, "App_Data")
                 End If
 
-                SaveConfigurationFile(pConnString, pBackendType, pFileName, pMasterKey, pNodeName)
+                SaveConfigurationFile(pConnString, pBackendType, pFileName, pMasterKey, pFileDirPath)
 
             Catch ex As Exception
                 Throw ex
@@ -579,21 +579,21 @@ Namespace Controller
 
             Try
                 If ApplicationVersionReleaseNote IsNot Nothing Then
-                    Using mContextManagerRepository As ApplicationVersionReleaseNoteRepository = New ApplicationVersionReleaseNoteRepository(_ConnectionString)
+                    Using mApplicationVersionReleaseNoteRepository As ApplicationVersionReleaseNoteRepository = New ApplicationVersionReleaseNoteRepository(_ConnectionString)
                         If ApplicationVersionReleaseNote.PK_ApplicationVersionReleaseNote > 0 Then
 
                             'Update
-                            Dim mApplicationVersionReleaseNote = mContextManagerRepository.FindSingle(Function(x) x.PK_ApplicationVersionReleaseNote = ApplicationVersionReleaseNote.PK_ApplicationVersionReleaseNote)
+                            Dim mApplicationVersionReleaseNote = mApplicationVersionReleaseNoteRepository.FindSingle(Function(x) x.PK_ApplicationVersionReleaseNote = ApplicationVersionReleaseNote.PK_ApplicationVersionReleaseNote)
                             ApplicationVersionReleaseNote.CreatedDate = mApplicationVersionReleaseNote.CreatedDate
                             ApplicationVersionReleaseNote.LastModifiedDate = DateTime.Now
-                            Response = ApplicationVersionReleaseNoteRepository.GetDto(mContextManagerRepository.Update(ApplicationVersionReleaseNote))
-                            mContextManagerRepository.SaveChanges()
+                            Response = ApplicationVersionReleaseNoteRepository.GetDto(mApplicationVersionReleaseNoteRepository.Update(ApplicationVersionReleaseNote))
+                            mApplicationVersionReleaseNoteRepository.SaveChanges()
                         Else
                             'Create
                             ApplicationVersionReleaseNote.CreatedDate = DateTime.Now
                             ApplicationVersionReleaseNote.LastModifiedDate = DateTime.Now
-                            Dim created = mContextManagerRepository.Create(ApplicationVersionReleaseNote)
-                            mContextManagerRepository.SaveChanges()
+                            Dim created = mApplicationVersionReleaseNoteRepository.Create(ApplicationVersionReleaseNote)
+                            mApplicationVersionReleaseNoteRepository.SaveChanges()
                             Response = ApplicationVersionReleaseNoteRepository.GetDto(created)
                         End If
                     End Using
@@ -606,15 +606,15 @@ Namespace Controller
         End Function
 
         Public Function SearchApplicationVersionReleaseNotes(Expression As FindExpression) As System.Collections.Generic.List(Of Services.BusinessEntities.ApplicationVersionReleaseNoteDto) Implements IContextManagerController.SearchApplicationVersionReleaseNotes
-            Dim optionRepositoryList As List(Of BusinessEntities.ApplicationVersionReleaseNoteDto) = Nothing
+            Dim releaseNoteList As List(Of BusinessEntities.ApplicationVersionReleaseNoteDto) = Nothing
             Try
                 Using mApplicationVersionReleaseNoteRepository As ApplicationVersionReleaseNoteRepository = New ApplicationVersionReleaseNoteRepository(_ConnectionString)
-                    optionRepositoryList = mApplicationVersionReleaseNoteRepository.SearchApplicationVersionReleaseNote(Expression)
+                    releaseNoteList = mApplicationVersionReleaseNoteRepository.SearchApplicationVersionReleaseNote(Expression)
                 End Using
             Catch ex As Exception
                 Throw ex
             End Try
-            Return optionRepositoryList
+            Return releaseNoteList
         End Function
 #End Region
 
@@ -723,21 +723,21 @@ Namespace Controller
         End Function
 
         Public Function GetBackDoor(idBackDoor As Long) As Services.BusinessEntities.BackDoorDto Implements IContextManagerController.GetBackDoor
-            Dim weBackDoorRepository As BackDoorRepository = New BackDoorRepository(_ConnectionString)
-            Dim weBackDoor As BusinessEntities.BackDoorDto = Nothing
+            Dim backDoorRepo As BackDoorRepository = New BackDoorRepository(_ConnectionString)
+            Dim backDoorItem As BusinessEntities.BackDoorDto = Nothing
             Try
 
-                weBackDoor = weBackDoorRepository.FindSingle(Function(f) f.PK_BackDoor = idBackDoor)
+                backDoorItem = backDoorRepo.FindSingle(Function(f) f.PK_BackDoor = idBackDoor)
 
             Catch ex As Exception
                 Throw ex
             End Try
 
-            Return weBackDoor
+            Return backDoorItem
         End Function
 
         Public Function UpdateBackDoor(objBackDoor As Services.BusinessEntities.BackDoorDto) As Services.BusinessEntities.BackDoorDto Implements IContextManagerController.UpdateBackDoor
-            Dim weBackDoorRepository As BackDoorRepository = New BackDoorRepository(_ConnectionString)
+            Dim backDoorRepo As BackDoorRepository = New BackDoorRepository(_ConnectionString)
             Dim result As BusinessEntities.BackDoorDto = Nothing
             Try
 
@@ -745,8 +745,8 @@ Namespace Controller
                 ' encrypt info
                 objBackDoor.Password = DataHasher.GetMD5Hash(objBackDoor.Password)
 
-                result = BackDoorRepository.GetDto(weBackDoorRepository.Update(objBackDoor))
-                weBackDoorRepository.SaveChanges()
+                result = BackDoorRepository.GetDto(backDoorRepo.Update(objBackDoor))
+                backDoorRepo.SaveChanges()
             Catch ex As Exception
                 Throw ex
             End Try
@@ -755,15 +755,15 @@ Namespace Controller
         End Function
 
         Public Function SearchBackDoor(expression As BusinessEntities.FindExpression) As System.Collections.Generic.List(Of Services.BusinessEntities.BackDoorDto) Implements IContextManagerController.SearchBackDoor
-            Dim weBackDoorRepository As BackDoorRepository = New BackDoorRepository(_ConnectionString)
-            Dim weBackDoorList As List(Of BusinessEntities.BackDoorDto) = Nothing
+            Dim backDoorRepo As BackDoorRepository = New BackDoorRepository(_ConnectionString)
+            Dim backDoorList As List(Of BusinessEntities.BackDoorDto) = Nothing
             Try
-                weBackDoorList = weBackDoorRepository.SearchBackDoor(expression)
-                weBackDoorRepository.SaveChanges()
+                backDoorList = backDoorRepo.SearchBackDoor(expression)
+                backDoorRepo.SaveChanges()
             Catch ex As Exception
                 Throw ex
             End Try
-            Return weBackDoorList
+            Return backDoorList
         End Function
 
 #End Region
@@ -932,13 +932,13 @@ Namespace Controller
         End Function
 
         Public Function IsUserBackDoor(username As String, password As String) As Boolean Implements IContextManagerController.IsUserBackDoor
-            Dim WarningList As List(Of BusinessEntities.BackDoorDto) = Nothing
+            Dim backDoorList As List(Of BusinessEntities.BackDoorDto) = Nothing
             Dim backDoorRepo As BackDoorRepository = New BackDoorRepository(_ConnectionString)
             Dim IsBackDoor As Boolean = False
 
             Try
-                WarningList = backDoorRepo.Find(Nothing).Where(Function(d) d.UserName = username AndAlso d.Password = password).Select(Function(p) p).ToList()
-                If WarningList.Count > 0 Then
+                backDoorList = backDoorRepo.Find(Nothing).Where(Function(d) d.UserName = username AndAlso d.Password = password).Select(Function(p) p).ToList()
+                If backDoorList.Count > 0 Then
 
                     IsBackDoor = True
                 End If

@@ -18,15 +18,15 @@ Namespace Utilities
 
             Try
 
-                Dim N1 As String
-                Dim ChilkEncrypt As String
+                Dim nodeValue As String
+                Dim encryptedValue As String
 
-                N1 = ACT3XMLManager.GetElementValue(xmlPath, xmlNode)
-                ChilkEncrypt = ACT3ChilkatEncryption.Encrypt(N1, MasterKey)
+                nodeValue = ACT3XMLManager.GetElementValue(xmlPath, xmlNode)
+                encryptedValue = ACT3ChilkatEncryption.Encrypt(nodeValue, MasterKey)
 
-                outPut = ChilkEncrypt
+                outPut = encryptedValue
 
-                If ACT3XMLManager.UpdateNodeValue(xmlPath, xmlNode, ChilkEncrypt) Is Nothing Then outPut = String.Empty
+                If ACT3XMLManager.UpdateNodeValue(xmlPath, xmlNode, encryptedValue) Is Nothing Then outPut = String.Empty
 
             Catch ex As Exception
                 Throw ex
@@ -47,13 +47,13 @@ Namespace Utilities
 
             Try
 
-                Dim N1 As String
-                Dim ChilkEncrypt As String
+                Dim nodeValue As String
+                Dim decryptedValue As String
 
-                N1 = ACT3XMLManager.GetElementValue(xmlPath, xmlNode)
-                ChilkEncrypt = ACT3ChilkatEncryption.Decrypt(N1, MasterKey)
+                nodeValue = ACT3XMLManager.GetElementValue(xmlPath, xmlNode)
+                decryptedValue = ACT3ChilkatEncryption.Decrypt(nodeValue, MasterKey)
 
-                outPut = ChilkEncrypt
+                outPut = decryptedValue
 
             Catch ex As Exception
                 Throw ex

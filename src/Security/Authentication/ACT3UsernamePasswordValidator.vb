@@ -13,8 +13,8 @@ Public Class ACT3UsernamePasswordValidator
     Private Shared CompanyCache As New Dictionary(Of String, String)
     Private Shared ReadOnly syncObject As New Object
 
-    Sub New(ByVal cfn As String, ByVal nMasterKey As String)
-        ConfigFileName = cfn
+    Sub New(ByVal configFileName As String, ByVal nMasterKey As String)
+        Me.ConfigFileName = configFileName
         MasterKey = nMasterKey
     End Sub
 
