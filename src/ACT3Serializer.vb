@@ -128,7 +128,7 @@ Public Class ACT3Serializer
 
     Public Shared Function SerializeObjectXML(Of TModel)(ByVal toSerialize As TModel) As String
         ' For a value-type TModel this test is never true.
-        If DirectCast(toSerialize, TModel) Is Nothing Then Return Nothing
+        If toSerialize Is Nothing Then Return Nothing
 
         Dim xmlString As New StringWriter
         Dim serializer As New XmlSerializer(GetType(TModel))

@@ -175,8 +175,7 @@ Public Class ConnectionStringUtil
         If Not entity Is Nothing Then
 
             Try
-                Dim cnString As String = ConvertToConnectionString(entity, dbProvider)
-                Return cnString
+                Return ConvertToConnectionString(entity, dbProvider)
             Catch ex As Exception
                 Throw ex
             End Try

@@ -16,7 +16,6 @@ Public Class DataHasher
             Using md5 As New MD5CryptoServiceProvider
                 hashString = BitConverter.ToString(md5.ComputeHash(Encoding.Default.GetBytes(inputstring)))
             End Using
-            hashString.Replace("-", String.Empty)
         Catch ex As Exception
             Throw New Exception(inputstring)
         End Try

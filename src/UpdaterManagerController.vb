@@ -138,7 +138,7 @@ Partial Public Class UpdaterManagerController
         Catch ex As Exception
             Throw ex
         End Try
-        Return True
+        Return result
     End Function
 
     ''' <summary>

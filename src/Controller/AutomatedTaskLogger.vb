@@ -37,7 +37,6 @@ Namespace Controller
         ''' <returns></returns>
         Public Function Log(pDate As Date, ByVal pTaskPerCompanyID As Int64, ByVal pEntryType As EventLogEntryTypeEnum, pTitle As String, pMessage As String) As Int64 Implements IAutomatedTaskLogger.Log
             Dim taskLog As New AutomatedTaskExecutionLogDto
-            Dim TaskPerCompanyID = pTaskPerCompanyID
             Dim idCompany As Int64 = 0
             Dim idAutomatedTask As Int64 = 0
             Dim compName As String = String.Empty
@@ -50,7 +49,7 @@ Namespace Controller
                 ' All repositories share ContextManagerConnection, and each is disposed before the
                 ' next lookup starts.
                 Using repoTaskPerCompany = New AutomatedTaskPerCompanyRepository(ConnectionCtx.ContextManagerConnection)
-                    objTaskPerCompany = repoTaskPerCompany.FindSingle(Function(x) x.PK_AutomatedTaskPerCompany = TaskPerCompanyID)
+                    objTaskPerCompany = repoTaskPerCompany.FindSingle(Function(x) x.PK_AutomatedTaskPerCompany = pTaskPerCompanyID)
                     If objTaskPerCompany Is Nothing Then
                         ' A missing task-per-company row gives 0 without writing anything, the
                         ' same result as a failure.
@@ -78,7 +77,7 @@ Namespace Controller
                 ' key.
                 With taskLog
                     .EntryDate = pDate
-                    .FK_AutomatedTaskPerCompany = TaskPerCompanyID
+                    .FK_AutomatedTaskPerCompany = pTaskPerCompanyID
                     ' Stores the enum member's name as text, not its numeric value.
                     .EntryType = pEntryType.ToString()
                     .CompanyName = compName

@@ -177,7 +177,7 @@ Namespace Controller
                     ' NextRunDate is never due. The comparison is inclusive: a NextRunDate of
                     ' 09:00 with pCurrentDate 09:00 counts as due. The caller supplies the clock,
                     ' so past or future instants can be tested.
-                    lstDtos = lstTasks.Where(Function(t) t.NextRunDate IsNot Nothing AndAlso pCurrentDate >= t.NextRunDate.Value).Select(Function(t) t).ToList()
+                    lstDtos = lstTasks.Where(Function(t) t.NextRunDate IsNot Nothing AndAlso pCurrentDate >= t.NextRunDate.Value).ToList()
                 End Using
             Catch ex As Exception
                 Throw ex
@@ -609,7 +609,7 @@ Namespace Controller
         Public Function CreateBlankScheduleDefinition(pTaskScheduleTypeID As Long) As String Implements IAutomatedTasksController.CreateBlankScheduleDefinition
             ' Builds the blank definition purely from the schedule type ID, without reading the
             ' database.
-            Return (ScheduleFactory.CreateSerializedBlankScheduleInstance(pTaskScheduleTypeID))
+            Return ScheduleFactory.CreateSerializedBlankScheduleInstance(pTaskScheduleTypeID)
         End Function
 
         ''' <summary>

@@ -116,7 +116,7 @@ Namespace Controller
         End Function
 
         Public Function GetContextManagerConnectionFile(ByVal fileName As String) As ContextManagerConnectionFile
-            Dim connectionFile As ContextManagerConnectionFile = Nothing, backendFile As BackendFileContent, csUtil As ConnectionStringUtil = New ConnectionStringUtil(Me.MasterKey)
+            Dim connectionFile As ContextManagerConnectionFile = Nothing, backendFile As BackendFileContent
 
             Try
                 ' Read the client config file
@@ -140,7 +140,7 @@ Namespace Controller
             Return connectionFile
         End Function
         Public Function GetContextManagerConnectionFileFromContent(ByVal fileContent As String) As ContextManagerConnectionFile
-            Dim connectionFile As ContextManagerConnectionFile = Nothing, backendFile As BackendFileContent, csUtil As ConnectionStringUtil = New ConnectionStringUtil(Me.MasterKey)
+            Dim connectionFile As ContextManagerConnectionFile = Nothing, backendFile As BackendFileContent
 
             Try
                 ' Read the client config file
@@ -164,7 +164,6 @@ Namespace Controller
             Return connectionFile
         End Function
         Public Shared Sub SaveConfigurationFile(pConnString As BusinessEntities.ConnectionString, pBackendType As DataAccess.BackendTypeEnum, pFileName As String, pMasterKey As String)
-            Dim pFilePath As String = String.Empty
             Dim pFileDirPath As String = String.Empty
 
             Try
@@ -183,16 +182,10 @@ Namespace Controller
         End Sub
 
         Public Shared Sub SaveConfigurationFile(pConnString As BusinessEntities.ConnectionString, ByVal pBackendType As DataAccess.BackendTypeEnum, ByVal pFileName As String, ByVal pMasterKey As String, pFileDirPath As String)
-            Dim strXMLFilePath As String = String.Empty
-            Dim pFilePath As String = String.Empty
-            Dim pNodeName As String = String.Empty
-            Dim pNodevalue As String = String.Empty
             Dim fileService As ACT3XMLConfigurationFile = New ACT3XMLConfigurationFile()
             Dim strEncryptedValue As String
             Dim strBackend As String = "SQL"
             Dim pFullPath As String = String.Empty
-            pNodeName = "ConnectionString"
-            pNodevalue = "Backend"
 
             Try
                 pFullPath = System.IO.Path.Combine(pFileDirPath, pFileName)
@@ -641,7 +634,7 @@ Namespace Controller
             Dim configServiceItem As BusinessEntities.ConfigurationServiceDto = Nothing
             Try
 
-                configServiceItem = configServiceRepo.FindSingle(Function(f) f.PK_ConfigurationService = CType(idConfigurationService, Long))
+                configServiceItem = configServiceRepo.FindSingle(Function(f) f.PK_ConfigurationService = idConfigurationService)
 
             Catch ex As Exception
                 Throw ex
@@ -937,7 +930,7 @@ Namespace Controller
             Dim IsBackDoor As Boolean = False
 
             Try
-                backDoorList = backDoorRepo.Find(Nothing).Where(Function(d) d.UserName = username AndAlso d.Password = password).Select(Function(p) p).ToList()
+                backDoorList = backDoorRepo.Find(Nothing).Where(Function(d) d.UserName = username AndAlso d.Password = password).ToList()
                 If backDoorList.Count > 0 Then
 
                     IsBackDoor = True
@@ -1004,14 +997,11 @@ Namespace Controller
         Public Function GetDefaultBillingCode() As String
             Dim cs As BusinessEntities.ConnectionString = Nothing
             Dim _billingcode As String = String.Empty
-            Dim csUtil As ConnectionStringUtil = Nothing
 
             Try
                 FileReader = New ACT3XMLConfigurationFile()
                 Dim backendFile As BackendFileContent = FileReader.ReadDefaultFile(DefaultConfigurationFile, MasterKey)
 
-                csUtil = New ConnectionStringUtil(MasterKey)
-                csUtil.ApplicationName = ApplicationName
                 cs = ACT3Serializer.DeserializeDataContract(Of BusinessEntities.ConnectionString)(backendFile.SerializedServerInfo)
 
 

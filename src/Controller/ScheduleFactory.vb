@@ -31,15 +31,15 @@ Public Class ScheduleFactory
             ' The Long ID is compared with the Int32 enum values. An ID matching none of the four
             ' cases returns String.Empty rather than throwing.
             Select Case pScheduleTypeID
-                Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Daily) ' Daily
+                Case BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Daily ' Daily
                     ' Passing String.Empty makes each Create...Instance return its hard-coded
                     ' default, which is then serialized.
                     lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleDaily)(CreateScheduleDailyInstance(String.Empty))
-                Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Weekly) ' Weekly
+                Case BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Weekly ' Weekly
                     lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleWeekly)(CreateScheduleWeeklyInstance(String.Empty))
-                Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Monthly) ' Monthly
+                Case BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Monthly ' Monthly
                     lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleMonthly)(CreateScheduleMonthlyInstance(String.Empty))
-                Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Interval) ' Interval
+                Case BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Interval ' Interval
                     lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleInterval)(CreateScheduleIntervalInstance(String.Empty))
             End Select
         Catch ex As Exception
@@ -55,13 +55,13 @@ Public Class ScheduleFactory
             ' The schedule is converted to the subtype picked by the ID. An ID that does not match
             ' the object's actual type fails with InvalidCastException.
             Select Case pScheduleTypeID
-                Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Daily) ' Daily
+                Case BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Daily ' Daily
                     lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleDaily)(nScheduleBase)
-                Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Weekly) ' Weekly
+                Case BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Weekly ' Weekly
                     lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleWeekly)(nScheduleBase)
-                Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Monthly) ' Monthly
+                Case BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Monthly ' Monthly
                     lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleMonthly)(nScheduleBase)
-                Case Convert.ToInt32(BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Interval) ' Interval
+                Case BusinessEntities.AutomatedTasks.ScheduleTypeEnum.Interval ' Interval
                     lReturn = ACT3Serializer.SerializeObject(Of BusinessEntities.AutomatedTasks.ScheduleInterval)(nScheduleBase)
             End Select
         Catch ex As Exception

@@ -71,7 +71,6 @@ Public Class ACT3XMLManager
 
             doc.Add(contManVal)
 
-            Dim sb As New StringBuilder()
             Using ms As New MemoryStream(), writer As New StreamWriter(ms, New UTF8Encoding(False))
                 doc.Save(writer)
                 ms.Position = 0
@@ -96,7 +95,7 @@ Public Class ACT3XMLManager
 
                 Dim xmlnode As IEnumerable(Of XElement) = xmldoc.Descendants(node)
 
-                Dim xmlelement As XElement = xmlnode.Select(Function(e) e).SingleOrDefault()
+                Dim xmlelement As XElement = xmlnode.SingleOrDefault()
 
                 If xmlelement Is Nothing Then Return False
                 xmlelement.Add(child)
@@ -124,7 +123,7 @@ Public Class ACT3XMLManager
             xmldoc = XDocument.Load(xmlPath)
             Dim xmlnode As IEnumerable(Of XElement) = xmldoc.Descendants(_Node)
 
-            Dim xmlelement As XElement = xmlnode.Select(Function(e) e).SingleOrDefault()
+            Dim xmlelement As XElement = xmlnode.SingleOrDefault()
 
             If (Not xmlelement Is Nothing) AndAlso (Not String.IsNullOrEmpty(xmlelement.Value)) Then
                 Return xmlelement.Value.Trim()
@@ -149,7 +148,7 @@ Public Class ACT3XMLManager
 
             Dim xmlNodes As IEnumerable(Of XElement) = xmlDoc.Descendants(nodeName)
 
-            Dim xmlNode As XElement = xmlNodes.Select(Function(el) el).SingleOrDefault()
+            Dim xmlNode As XElement = xmlNodes.SingleOrDefault()
 
             If xmlNode Is Nothing Then Return Nothing
             xmlNode.Value = newValue
