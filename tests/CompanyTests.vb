@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Companies, servers, configuration services and back doors through the ContextManagerController
-''' opened on a plain connection string (J3-J7).
+''' opened on a plain connection string.
 ''' </summary>
 Public Class CompanyTests
     Implements IClassFixture(Of PostgreSqlDatabase)

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The rules of the repositories' shared base, the task catalog (J12) and applications (J17).
+''' The rules of the repositories' shared base, the task catalog and applications.
 ''' </summary>
 Public Class RepositoryTests
     Implements IClassFixture(Of PostgreSqlDatabase)
@@ -70,7 +70,7 @@ Public Class RepositoryTests
 End Class
 
 ''' <summary>
-''' The same repositories on MariaDB through the MySql backend (J27).
+''' The same repositories on MariaDB through the MySql backend.
 ''' </summary>
 Public Class MySqlRepositoryTests
     Implements IClassFixture(Of MySqlDatabase)

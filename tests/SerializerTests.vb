@@ -1,5 +1,5 @@
 ''' <summary>
-''' ACT3Serializer (J22) and DataHasher (J23).
+''' ACT3Serializer and DataHasher.
 ''' </summary>
 Public Class SerializerTests
 

@@ -13,7 +13,7 @@ Public Class EchoService
 End Class
 
 ''' <summary>
-''' J10: the tests play the WCF host, a Mono ServiceHost for IEchoService handed in through a
+''' The tests play the WCF host, a Mono ServiceHost for IEchoService handed in through a
 ''' ServiceConfiguration, with the controller opened from a backend file.
 ''' </summary>
 Public Class ServiceConfigurationTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Release notes (J11), versions (J18), version files (J19) and update checks (J20).
+''' Release notes, versions, version files and update checks.
 ''' </summary>
 Public Class UpdaterTests
     Implements IClassFixture(Of PostgreSqlDatabase)
