@@ -93,17 +93,17 @@ Namespace Utilities
         ' Read the configuration file based on the name 
         Public Function ReadBackendFile(strFileName As String, ByVal nMasterKey As String) As BackendFileContent Implements BusinessLogic.Utilities.IConfigurationFile.ReadBackendFile
 
-            Dim strConnectionString As String = String.Empty
-            Dim strBackendServer As String = String.Empty
+            Dim strConnectionStringNode As String = String.Empty
+            Dim strBackendNode As String = String.Empty
             Dim output As New BackendFileContent
-            strConnectionString = "ConnectionString"
-            strBackendServer = "Backend"
+            strConnectionStringNode = "ConnectionString"
+            strBackendNode = "Backend"
 
             Try
                 ' Raises a clear FileNotFoundException before either node is read.
                 If Not File.Exists(strFileName) Then Throw New FileNotFoundException("Configuration file does not exist.")
-                output.SerializedServerInfo = Me.ReadFile(strFileName, strConnectionString, nMasterKey)
-                output.BackendServer = Me.ReadFile(strFileName, strBackendServer)
+                output.SerializedServerInfo = Me.ReadFile(strFileName, strConnectionStringNode, nMasterKey)
+                output.BackendServer = Me.ReadFile(strFileName, strBackendNode)
             Catch ex As Exception
                 Throw
             End Try
@@ -116,11 +116,11 @@ Namespace Utilities
         ' Read the backend file from a given content 
         Public Function ReadBackendFileFromContent(fileContent As String, nMasterKey As String) As BackendFileContent Implements BusinessLogic.Utilities.IConfigurationFile.ReadBackendFileFromContent
 
-            Dim strConnectionString As String = String.Empty
-            Dim strBackendServer As String = String.Empty
+            Dim strConnectionStringNode As String = String.Empty
+            Dim strBackendNode As String = String.Empty
             Dim output As New BackendFileContent
-            strConnectionString = "ConnectionString"
-            strBackendServer = "Backend"
+            strConnectionStringNode = "ConnectionString"
+            strBackendNode = "Backend"
             ' Both fields start empty, so a missing or empty element leaves String.Empty rather
             ' than Nothing.
             output.BackendServer = String.Empty
@@ -137,13 +137,13 @@ Namespace Utilities
                 Dim elt As XElement
                 ' Descendants searches at any depth, and SingleOrDefault throws
                 ' InvalidOperationException if the element name appears more than once.
-                elt = (From e In xmlDoc.Descendants(strBackendServer) Select e).SingleOrDefault()
+                elt = xmlDoc.Descendants(strBackendNode).SingleOrDefault()
 
                 If Not elt Is Nothing AndAlso Not String.IsNullOrEmpty(elt.Value) Then
                     output.BackendServer = elt.Value.Trim
                 End If
 
-                elt = (From e In xmlDoc.Descendants(strConnectionString) Select e).SingleOrDefault()
+                elt = xmlDoc.Descendants(strConnectionStringNode).SingleOrDefault()
 
                 If Not elt Is Nothing AndAlso Not String.IsNullOrEmpty(elt.Value) Then
                     ' The value is trimmed before decrypting, so indentation whitespace from the
@@ -165,14 +165,14 @@ Namespace Utilities
         Public Function ReadDefaultFile(ByVal strFileName As String, ByVal MasterKey As String) As BackendFileContent Implements IConfigurationFile.ReadDefaultFile
 
             Dim strFilePath As String = String.Empty
-            Dim strConnectionString As String = String.Empty
-            Dim strBackendServer As String = String.Empty
+            Dim strConnectionStringNode As String = String.Empty
+            Dim strBackendNode As String = String.Empty
 
 
             Dim output As New BackendFileContent
 
-            strConnectionString = "ConnectionString"
-            strBackendServer = "Backend"
+            strConnectionStringNode = "ConnectionString"
+            strBackendNode = "Backend"
 
             ' ApplicationPhysicalPath is Nothing outside ASP.NET hosting, such as in a console or
             ' test run, so the file is then looked up in the current directory. When hosted, the
@@ -187,8 +187,8 @@ Namespace Utilities
             ' directly.
             If Not File.Exists(strFilePath) Then Throw New FileNotFoundException("Configuration file does not exist.")
             Try
-                output.SerializedServerInfo = Me.ReadFile(strFilePath, strConnectionString, MasterKey)
-                output.BackendServer = Me.ReadFile(strFilePath, strBackendServer)
+                output.SerializedServerInfo = Me.ReadFile(strFilePath, strConnectionStringNode, MasterKey)
+                output.BackendServer = Me.ReadFile(strFilePath, strBackendNode)
             Catch ex As Exception
                 Throw ex
             End Try
