@@ -186,93 +186,93 @@ Public Class ConnectionStringUtil
 
     End Function
 
-    Private Function ConvertToConnectionString(connString As ConnectionString, dbProvider As BusinessEntities.DataBaseProviderEnum) As String
+    Private Function ConvertToConnectionString(connsting As ConnectionString, dbProvider As BusinessEntities.DataBaseProviderEnum) As String
 
         ' Datawarehouse and any unlisted provider get the SQL Server format.
         Select Case dbProvider
             Case BusinessEntities.DataBaseProviderEnum.SqlServer, BusinessEntities.DataBaseProviderEnum.Datawarehouse
-                Return ConvertToSqlConnectionString(connString)
+                Return ConvertToSqlConnectionString(connsting)
             Case BusinessEntities.DataBaseProviderEnum.PostgreSql
-                Return ConvertToPostgreSqlConnectionString(connString)
+                Return ConvertToPostgreSqlConnectionString(connsting)
             Case BusinessEntities.DataBaseProviderEnum.MySql
-                Return ConvertToMySqlConnectionString(connString)
+                Return ConvertToMySqlConnectionString(connsting)
             Case Else
-                Return ConvertToSqlConnectionString(connString)
+                Return ConvertToSqlConnectionString(connsting)
         End Select
     End Function
 
-    Private Function ConvertToSqlConnectionString(connString As ConnectionString) As String
+    Private Function ConvertToSqlConnectionString(connsting As ConnectionString) As String
 
         ' SQL Server needs ConnectionTimeOut but no port. IntegratedSecurity, Encrypt and
         ' TrustServerCertificate are not checked and are written in their string form.
-        If Not connString Is Nothing AndAlso
-            Not String.IsNullOrEmpty(connString.Host) AndAlso
-            Not String.IsNullOrEmpty(connString.DataBase) AndAlso
-            Not String.IsNullOrEmpty(connString.UserName) AndAlso
-            Not String.IsNullOrEmpty(connString.Password) AndAlso
-            Not String.IsNullOrEmpty(connString.ConnectionTimeOut) Then
+        If Not connsting Is Nothing AndAlso
+            Not String.IsNullOrEmpty(connsting.Host) AndAlso
+            Not String.IsNullOrEmpty(connsting.DataBase) AndAlso
+            Not String.IsNullOrEmpty(connsting.UserName) AndAlso
+            Not String.IsNullOrEmpty(connsting.Password) AndAlso
+            Not String.IsNullOrEmpty(connsting.ConnectionTimeOut) Then
 
 
             Return String.Format(
                 SQL_CONN_FORMAT,
-                connString.Host,
-                connString.DataBase,
-                connString.UserName,
-                connString.Password,
-                connString.ConnectionTimeOut,
-                connString.IntegratedSecurity,
-                connString.Encrypt,
-                connString.TrustServerCertificate,
+                connsting.Host,
+                connsting.DataBase,
+                connsting.UserName,
+                connsting.Password,
+                connsting.ConnectionTimeOut,
+                connsting.IntegratedSecurity,
+                connsting.Encrypt,
+                connsting.TrustServerCertificate,
                 Me.ApplicationName)
         Else
             Return String.Empty
         End If
     End Function
 
-    Private Function ConvertToPostgreSqlConnectionString(connString As ConnectionString) As String
+    Private Function ConvertToPostgreSqlConnectionString(connsting As ConnectionString) As String
 
         ' Port is needed here instead of ConnectionTimeOut. Example: user "u", password "p",
         ' host "db1", port "5432", database "app" gives "user
         ' id=u;password=p;host=db1;port=5432;database=app".
-        If Not connString Is Nothing AndAlso
-            Not String.IsNullOrEmpty(connString.Host) AndAlso
-            Not String.IsNullOrEmpty(connString.DataBase) AndAlso
-            Not String.IsNullOrEmpty(connString.UserName) AndAlso
-            Not String.IsNullOrEmpty(connString.Password) AndAlso
-            Not String.IsNullOrEmpty(connString.Port) Then
+        If Not connsting Is Nothing AndAlso
+            Not String.IsNullOrEmpty(connsting.Host) AndAlso
+            Not String.IsNullOrEmpty(connsting.DataBase) AndAlso
+            Not String.IsNullOrEmpty(connsting.UserName) AndAlso
+            Not String.IsNullOrEmpty(connsting.Password) AndAlso
+            Not String.IsNullOrEmpty(connsting.Port) Then
 
 
             Return String.Format(
                 POSTGRESQL_CONN_FORMAT,
-                connString.UserName,
-                connString.Password,
-                connString.Host,
-                connString.Port,
-                connString.DataBase)
+                connsting.UserName,
+                connsting.Password,
+                connsting.Host,
+                connsting.Port,
+                connsting.DataBase)
         Else
             Return String.Empty
         End If
 
     End Function
 
-    Private Function ConvertToMySqlConnectionString(connString As ConnectionString) As String
+    Private Function ConvertToMySqlConnectionString(connsting As ConnectionString) As String
 
         ' Same required fields as PostgreSQL, and any missing one gives String.Empty.
-        If Not connString Is Nothing AndAlso
-            Not String.IsNullOrEmpty(connString.Host) AndAlso
-            Not String.IsNullOrEmpty(connString.DataBase) AndAlso
-            Not String.IsNullOrEmpty(connString.UserName) AndAlso
-            Not String.IsNullOrEmpty(connString.Password) AndAlso
-            Not String.IsNullOrEmpty(connString.Port) Then
+        If Not connsting Is Nothing AndAlso
+            Not String.IsNullOrEmpty(connsting.Host) AndAlso
+            Not String.IsNullOrEmpty(connsting.DataBase) AndAlso
+            Not String.IsNullOrEmpty(connsting.UserName) AndAlso
+            Not String.IsNullOrEmpty(connsting.Password) AndAlso
+            Not String.IsNullOrEmpty(connsting.Port) Then
 
 
             Return String.Format(
                 MYSQL_CONN_FORMAT,
-                connString.UserName,
-                connString.Password,
-                connString.Host,
-                connString.Port,
-                connString.DataBase)
+                connsting.UserName,
+                connsting.Password,
+                connsting.Host,
+                connsting.Port,
+                connsting.DataBase)
         Else
             Return String.Empty
         End If

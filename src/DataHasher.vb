@@ -10,16 +10,16 @@ Public Class DataHasher
     ''' pages.
     ''' </summary>
     Public Shared Function GetMD5Hash(ByVal inputstring As String) As String
-        Dim hashString As String = String.Empty
+        Dim hasString As String = String.Empty
         Try
             'Using - pour encapsuler l'appel et disposer automatiquement l'objet , si implémente IDisposable.
             Using md5 As New MD5CryptoServiceProvider
-                hashString = BitConverter.ToString(md5.ComputeHash(Encoding.Default.GetBytes(inputstring)))
+                hasString = BitConverter.ToString(md5.ComputeHash(Encoding.Default.GetBytes(inputstring)))
             End Using
         Catch ex As Exception
             Throw New Exception(inputstring)
         End Try
-        Return hashString.Replace("-", String.Empty)
+        Return hasString.Replace("-", String.Empty)
     End Function
 
     ''' <summary>
